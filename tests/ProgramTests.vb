@@ -15,11 +15,44 @@ Public Class ProgramTests
 		End Try
 	End Function
 
+	Friend Shared Function RunOnFile(ByRef output As String, ByVal extension As String, ByVal content As String) As Integer
+		Dim fileName As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & extension)
+		File.WriteAllText(fileName, content)
+		Try
+			Return Run(output, fileName)
+		Finally
+			File.Delete(fileName)
+		End Try
+	End Function
+
 	<Fact>
 	Public Sub NoFileArgumentPrintsMessageAndReturnsOne()
 		Dim output As String = Nothing
 		Assert.Equal(1, Run(output))
 		Assert.Equal("No file was specified.", output.Trim())
+	End Sub
+
+	<Fact>
+	Public Sub ValidFormPrintsDoneAndReturnsZero()
+		Dim output As String = Nothing
+		Dim form As String = "<style type=""text/css"">##MAP#main .caption { color: red; }</style>
+<div id=""#MAP#main"">
+	<label for=""#MAP#name"">Name</label>
+	<input type=""text"" id=""#MAP#name"" />
+</div>"
+		Assert.Equal(0, RunOnFile(output, ".html", form))
+		Assert.EndsWith("Done.", output.Trim())
+	End Sub
+
+	<Fact>
+	Public Sub FormWithDisallowedElementPrintsLineNumberAndReturnsTwo()
+		Dim output As String = Nothing
+		Dim form As String = "<div id=""#MAP#main"">
+	<p><div>not allowed in a paragraph</div></p>
+</div>"
+		Assert.Equal(2, RunOnFile(output, ".html", form))
+		Assert.Contains("The following errors were found:", output)
+		Assert.Contains("Line number 2: The element 'p' has invalid child element 'div'.", output)
 	End Sub
 
 End Class
