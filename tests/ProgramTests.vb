@@ -1,3 +1,6 @@
+' The JavaScript jobs write their JSLint scripts next to the assembly, and Run swaps Console.Out.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Starts the program through Module1.Main as a user would, and reads what it prints.
 ''' </summary>
@@ -53,6 +56,20 @@ Public Class ProgramTests
 		Assert.Equal(2, RunOnFile(output, ".html", form))
 		Assert.Contains("The following errors were found:", output)
 		Assert.Contains("Line number 2: The element 'p' has invalid child element 'div'.", output)
+	End Sub
+
+	<Fact>
+	Public Sub ScriptWithLintFaultPrintsJSLintMessageAndReturnsTwo()
+		Dim output As String = Nothing
+		Assert.Equal(2, RunOnFile(output, ".js", "var a = 1" & vbLf))
+		Assert.Contains("Lint at line 1 character 10: Expected ';'", output)
+	End Sub
+
+	<Fact>
+	Public Sub CleanScriptPrintsDoneAndReturnsZero()
+		Dim output As String = Nothing
+		Assert.Equal(0, RunOnFile(output, ".js", "var a = 1;" & vbLf))
+		Assert.EndsWith("Done.", output.Trim())
 	End Sub
 
 End Class
