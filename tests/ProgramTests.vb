@@ -6,7 +6,7 @@
 ''' </summary>
 Public Class ProgramTests
 
-	Friend Shared Function Run(ByRef output As String, ByVal ParamArray args() As String) As Integer
+	Private Shared Function Run(ByRef output As String, ByVal ParamArray args() As String) As Integer
 		Dim writer As New StringWriter()
 		Dim original As TextWriter = Console.Out
 		Console.SetOut(writer)
@@ -18,7 +18,7 @@ Public Class ProgramTests
 		End Try
 	End Function
 
-	Friend Shared Function RunOnFile(ByRef output As String, ByVal extension As String, ByVal content As String) As Integer
+	Private Shared Function RunOnFile(ByRef output As String, ByVal extension As String, ByVal content As String) As Integer
 		Dim fileName As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & extension)
 		File.WriteAllText(fileName, content)
 		Try
