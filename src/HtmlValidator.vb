@@ -157,7 +157,7 @@ Public NotInheritable Class HtmlValidator
 	''' Ensure all CSS rules are scoped to the mapped ID.
 	''' </summary>
 	Private Sub ValidateCss(ByVal html As String)
-		Static cssContentRegex As New Regex("(?<=\<style[^\>]*\>).*(?=\<\/style\s*\>)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+		Static cssContentRegex As New Regex("(?<=\<style[^\>]*\>).*?(?=\<\/style\s*\>)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 		Static singleLineCommentRegex As New Regex("\/\*.*?\*\/", RegexOptions.Singleline)
 		Static cssGroupRegex As New Regex("\{.*?\}", RegexOptions.Singleline)
 		' A rule passes only if it contains "##MAP#" or ".#MAP#". For example, "##MAP#main .x"

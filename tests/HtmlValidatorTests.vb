@@ -19,6 +19,11 @@ Public Class HtmlValidatorTests
 			"<style type=""text/css"">.caption { color: red; } ##MAP#main .caption, .#MAP#x { color: blue; }</style><div id=""#MAP#main""></div>"))
 		Assert.Equal(-1, htmlError.LineNumber)
 		Assert.Contains("the CSS rule "".caption""", htmlError.Message)
+
+		' The markup between two style blocks is not read as CSS.
+		htmlError = Assert.Single(Validate("<style type=""text/css"">##MAP#main p { color: red; }</style>" &
+			"<div id=""#MAP#main""><p>Name, address</p></div><style type=""text/css"">.caption { color: blue; }</style>"))
+		Assert.Contains("the CSS rule "".caption""", htmlError.Message)
 	End Sub
 
 	<Fact>
