@@ -62,6 +62,7 @@ Public NotInheritable Class JSValidator
 			Dim validationError As New JSValidationError(errorOutput)
 			JSErrors.Add(validationError)
 		End If
+		lintProcess.Dispose()
 
 		'Validate coding "rules"
 		ValidateForStandards(js)
