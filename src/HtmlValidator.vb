@@ -187,8 +187,8 @@ Public NotInheritable Class HtmlValidator
 
 	Private Sub ValidateClosingTags(ByVal html As String)
 		' Validate tags that must be self-closed
-		Dim endTagRequired() As String = {"br", "hr", "input", "img", "link"}
-		For Each tag As String In endTagRequired
+		Dim selfCloseRequired() As String = {"br", "hr", "input", "img", "link"}
+		For Each tag As String In selfCloseRequired
 			Dim matches As MatchCollection = Regex.Matches(html, "<\s*?" & tag & "[^/]*?\s*?>", RegexOptions.IgnoreCase)
 			For Each tagMatch As Match In matches
 				_htmlErrors.Add(New HtmlValidationError(tag & " must be self-closed (using the "" />"" technique) instead of having an end tag.", GetLineNumberFromIndex(html, tagMatch.Index)))
@@ -196,9 +196,9 @@ Public NotInheritable Class HtmlValidator
 		Next
 
 		' Validate tags that must have end tags
-		Dim selfCloseRequired() As String = {"button", "h1", "h2", "h3", "h4", "h5", "h6", "p", "textarea", "button", "select", "option", "label", "fieldset", _
+		Dim endTagRequired() As String = {"button", "h1", "h2", "h3", "h4", "h5", "h6", "p", "textarea", "button", "select", "option", "label", "fieldset", _
 			"legend", "ul", "ol", "li", "table", "caption", "th", "tr", "td", "thead", "tbody", "tfoot", "col", "colgroup", "style", "div", "span"}
-		For Each tag As String In selfCloseRequired
+		For Each tag As String In endTagRequired
 			Dim matches As MatchCollection = Regex.Matches(html, "<\s*?" & tag & "[^>]*?/\s*?>?", RegexOptions.IgnoreCase)
 			For Each tagMatch As Match In matches
 				_htmlErrors.Add(New HtmlValidationError(tag & " must have corresponding end tag and cannot be self-closed.", GetLineNumberFromIndex(html, tagMatch.Index)))
