@@ -87,18 +87,18 @@ Public NotInheritable Class HtmlValidator
 			' The select tag has an option element with no value defined, which our framework will add through data-binding later on,
 			' and correspondingly the select tag will cause validation errors in the XHtml Schema because the option must have a value specified.
 			' We add an option to the select to keep the designer from breaking.
-			Dim selectMatch As New Regex("(?<Begin><select\b[^>]*>)(.*?)(?<End></select>)", xhtmlOptions)
-			html = selectMatch.Replace(html, AddressOf SelectTagMatchEval)
+			Dim selectRegex As New Regex("(?<Begin><select\b[^>]*>)(.*?)(?<End></select>)", xhtmlOptions)
+			html = selectRegex.Replace(html, AddressOf SelectTagMatchEval)
 
 			' Add alt and src attributes to img tags that lack them.
-			Dim imgMatch As New Regex("<img\b[^>]*/>", xhtmlOptions)
-			html = imgMatch.Replace(html, AddressOf ImgTagMatchEval)
+			Dim imgRegex As New Regex("<img\b[^>]*/>", xhtmlOptions)
+			html = imgRegex.Replace(html, AddressOf ImgTagMatchEval)
 
 			' Removing the spellcheck attribute from input.
-			Dim spellcheckMatch As New Regex("spellcheck=('|"")(true|false)('|"")", xhtmlOptions)
+			Dim spellcheckRegex As New Regex("spellcheck=('|"")(true|false)('|"")", xhtmlOptions)
 			' spellcheck is not an attribute in the XHTML 1.0 Strict DTD and would be
 			' reported.
-			html = spellcheckMatch.Replace(html, String.Empty)
+			html = spellcheckRegex.Replace(html, String.Empty)
 
 			Using htmlStream As New MemoryStream(Encoding.UTF8.GetBytes(html))
 				Dim xmlValidationSettings As New XmlReaderSettings()
@@ -158,7 +158,7 @@ Public NotInheritable Class HtmlValidator
 	''' </summary>
 	Private Sub ValidateCss(ByVal html As String)
 		Static cssContentRegex As New Regex("(?<=\<style[^\>]*\>).*?(?=\<\/style\s*\>)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-		Static singleLineCommentRegex As New Regex("\/\*.*?\*\/", RegexOptions.Singleline)
+		Static cssCommentRegex As New Regex("\/\*.*?\*\/", RegexOptions.Singleline)
 		Static cssGroupRegex As New Regex("\{.*?\}", RegexOptions.Singleline)
 		' A rule passes only if it contains "##MAP#" or ".#MAP#". For example, "##MAP#main .x"
 		' passes and ".x" fails.
@@ -167,7 +167,7 @@ Public NotInheritable Class HtmlValidator
 		Dim styleTags As MatchCollection = cssContentRegex.Matches(html)
 		For Each styleTag As Match In styleTags
 			'Remove comments before splitting into css rules and rule groups
-			Dim content As String = singleLineCommentRegex.Replace(styleTag.Value, String.Empty).Trim()
+			Dim content As String = cssCommentRegex.Replace(styleTag.Value, String.Empty).Trim()
 
 			'Remove all {group definitions, and mark the boundary with a comma
 			'   so that when we split, we know when a rule group is complete.
