@@ -59,8 +59,7 @@ Public NotInheritable Class JSValidator
 		' Any non-zero exit becomes one error holding the whole stderr text, joined onto one
 		' line.
 		If lintProcess.ExitCode <> 0 Then
-			Dim validationError As New JSValidationError(errorOutput)
-			JSErrors.Add(validationError)
+			JSErrors.Add(New JSValidationError(errorOutput))
 		End If
 		lintProcess.Dispose()
 
